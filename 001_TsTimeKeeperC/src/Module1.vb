@@ -706,7 +706,7 @@ lblSearchEnd:
             nVideo(nBuffPoint + 11) = nValue Mod 300 Mod &H100S
 
             nValue = nValue \ 300
-            nVideo(nBuffPoint + 10) = nVideo(nBuffPoint + 10) Or nValue Mod 2
+            nVideo(nBuffPoint + 10) = nVideo(nBuffPoint + 10) Or (nValue Mod 2) * &H80S
             nValue = nValue \ 2
             nVideo(nBuffPoint + 9) = nValue Mod &H100S
             nValue = nValue \ &H100S
