@@ -50,9 +50,9 @@ Partial Class Form2
         '
         'Button1
         '
-        Me.Button1.Location = New System.Drawing.Point(380, 30)
+        Me.Button1.Location = New System.Drawing.Point(380, 28)
         Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(59, 19)
+        Me.Button1.Size = New System.Drawing.Size(59, 23)
         Me.Button1.TabIndex = 2
         Me.Button1.Text = "参照"
         Me.Button1.UseVisualStyleBackColor = True
@@ -75,9 +75,9 @@ Partial Class Form2
         '
         'Button2
         '
-        Me.Button2.Location = New System.Drawing.Point(380, 77)
+        Me.Button2.Location = New System.Drawing.Point(380, 75)
         Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(59, 19)
+        Me.Button2.Size = New System.Drawing.Size(59, 23)
         Me.Button2.TabIndex = 5
         Me.Button2.Text = "参照"
         Me.Button2.UseVisualStyleBackColor = True
