@@ -117,9 +117,10 @@ Module Module1
 
         Console.WriteLine("PAT,PMT,GOP 検索開始:" & TimeString)
         GetInfoFromFile()
-        ' Processing runs if the PMT and a GOP were found, or if all three PIDs and a GOP were. A
-        ' status 2 result clears bGOP and so skips it.
-        If (bPMT And bGOP) Or (bPCRPID And bVideoPID And bAudioPID And bGOP) Then
+        ' Processing runs only if the PMT, a GOP and one video and one audio PID were found. A
+        ' status 2 result clears bGOP, and status 1 or 3 clears bPMT, bVideoPID or bAudioPID, so
+        ' each skips it.
+        If (bPMT And bGOP And bVideoPID And bAudioPID) Or (bPCRPID And bVideoPID And bAudioPID And bGOP) Then
             Console.WriteLine(vbCrLf & "検索終了  ")
             Console.WriteLine("PCR,PTS,DTS 変更開始")
             TimeKeepMain()
@@ -471,16 +472,17 @@ lblSearchEnd:
                     End If
 
                     ' Each packet ends the inner loop at most once, through the PCR, video or
-                    ' audio branch, so only one rewrite applies to it.
+                    ' audio branch. A PCR packet that also starts a PES goes on to the video and
+                    ' audio checks, so its PTS is rewritten too.
                     bVideoUpDate = False
                     bChangeGOP = False
                     'Check PCR
 
                     If 0 < (nVideo(nBuffPoint + 3) And 32) AndAlso 0 < (nVideo(nBuffPoint + 5) And 16) Then
-                        ' Only packets whose byte 1 has both the top bit and the payload-start bit
-                        ' clear are rewritten. Any other PCR packet passes through unchanged.
+                        ' Only packets whose byte 1 has the top bit (transport error) clear are
+                        ' rewritten. Any other PCR packet passes through unchanged.
                         Select Case nVideo(nBuffPoint + 1) And &HE0S
-                            Case &H0S, &H20S
+                            Case &H0S, &H20S, &H40S, &H60S
                                 If (((nVideo(nBuffPoint + 1) And &H1FS) * &H100S + nVideo(nBuffPoint + 2)) = PCR_PID) Then
                                     nBasePTS = getValuePCR()
                                     ' FilePTSDiff counts 90 kHz ticks, so it is multiplied by 300
@@ -495,7 +497,7 @@ lblSearchEnd:
                                     Else
                                         setPCRtoArray(nAPTS)
                                     End If
-                                    Exit Do
+                                    If (nVideo(nBuffPoint + 1) And &H40S) = 0 Then Exit Do
                                 End If
                         End Select
                     End If
@@ -585,19 +587,21 @@ lblSearchEnd:
                             nVPTS = getValuePTS(adpBytes)
                             VideoDiff = nVPTS - prevVPTS
                             ' A smaller PTS than the previous GOP's is read as a 33-bit wrap.
-                            ' Lowering FilePTSDiff by 2^33 - 1 makes later values keep counting
-                            ' upward instead of restarting.
+                            ' Lowering FilePTSDiff by 2^33 makes later values keep counting
+                            ' upward instead of restarting, and the step is taken across the wrap.
                             If VideoDiff < 0 Then
-                                prevVPTS = prevVPTS - 8589934591
-                                FilePTSDiff = FilePTSDiff - 8589934591
+                                prevVPTS = prevVPTS - 8589934592
+                                FilePTSDiff = FilePTSDiff - 8589934592
+                                VideoDiff = nVPTS - prevVPTS
                             End If
                             ' 900,000 ticks is 10 seconds. A larger forward step is treated as a
                             ' jump: the new GOP is placed 9009 ticks (0.1001 s) after lastVPTS,
                             ' and the offset is recomputed so the packets that follow stay
                             ' continuous.
                             If VideoDiff > 900000 Then
-                                ' lastVPTS is the PTS written at the previous GOP start, not at
-                                ' the last frame.
+                                ' lastVPTS is the PTS written at the previous PES with a DTS (an
+                                ' I or P frame), which is the latest frame shown so far: the
+                                ' frames without a DTS after it are shown before it.
                                 newVPTS = lastVPTS + 9009
                                 FilePTSDiff = nVPTS - newVPTS
                                 baseFilePTS = FilePTSDiff
@@ -697,12 +701,12 @@ lblSearchEnd:
 
     ''' <summary>
     ''' Splits nValue, a 27 MHz count, into base (nValue \ 300) and extension (nValue Mod 300) and
-    ''' stores them over bytes 6 to 11. nValue must be non-negative, because Mod of a negative Long
-    ''' is negative and will not fit in a Byte.
+    ''' stores them over bytes 6 to 11, keeping the 6 reserved bits of byte 10. nValue must be
+    ''' non-negative, because Mod of a negative Long is negative and will not fit in a Byte.
     ''' </summary>
     Private Sub setPCRtoArray(ByVal nValue As Long)
         Try
-            nVideo(nBuffPoint + 10) = (nValue Mod 300) \ &H100S
+            nVideo(nBuffPoint + 10) = (nVideo(nBuffPoint + 10) And &H7ES) Or (nValue Mod 300) \ &H100S
             nVideo(nBuffPoint + 11) = nValue Mod 300 Mod &H100S
 
             nValue = nValue \ 300

@@ -196,6 +196,7 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles MyBase.DragDrop
+        If bIsExecute = True Then Exit Sub
         Dim files As String() = CType(e.Data.GetData(DataFormats.FileDrop, False), String())
         Dim i As Integer
 
@@ -233,6 +234,7 @@ Public Class Form1
     End Sub
 
     Private Sub DataGridView1_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles DataGridView1.DragDrop
+        If bIsExecute = True Then Exit Sub
         Dim files As String() = CType(e.Data.GetData(DataFormats.FileDrop, False), String())
         Dim i As Integer
 
@@ -444,6 +446,7 @@ Public Class Form1
         '***** Clear selection in dataGridView1, dataGridView2 *****
         dgv1.ClearSelection()
         dgv2.ClearSelection()
+        g.Dispose()
 
     End Sub
 
@@ -495,11 +498,16 @@ Public Class Form1
                     Thread.Sleep(1)
                     Application.DoEvents()
                 End While
+                Try
+                    GetInfoFromFileThreadInstance.EndInvoke(result)
+                Catch ex As Exception
+                    bGOP = False ' the search failed: its message is in the list
+                End Try
 
                 If bForcedEnding = True Then Exit For
 
                 ' 次の処理に進んだ場合の処理
-                If (bPMT And bGOP) Or Not (Not bPCRPID OrElse Not bVideoPID OrElse Not bAudioPID OrElse Not bGOP) Then
+                If (bPMT And bGOP And bVideoPID And bAudioPID) Or Not (Not bPCRPID OrElse Not bVideoPID OrElse Not bAudioPID OrElse Not bGOP) Then
                     msg2 = "PCR,PTS,DTS 変更中"
 
                     DataGridView2(1, i).Style.ForeColor = Color.Black
@@ -521,6 +529,11 @@ Public Class Form1
                     w = g.MeasureString(msg2, DataGridView1.Font, Integer.MaxValue, sf).Width
 
                     If DataGridView2.Columns(1).Width < w Then DataGridView2.Columns(1).Width = w
+                    Try
+                        TimeKeepThreadInstance.EndInvoke(result)
+                    Catch ex As Exception
+                        Continue For ' the rewrite failed: its message stays in the list
+                    End Try
 
                     If bForcedEnding = True Then Exit For
 
@@ -555,6 +568,7 @@ Public Class Form1
         Button3.Enabled = True
 
         bIsExecute = False
+        g.Dispose()
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
         DataGridView1.ClearSelection()
@@ -885,7 +899,7 @@ Public Class Form1
                     ' PCR
                     If 0 < (nVideo(nBuffPoint + 3) And 32) AndAlso 0 < (nVideo(nBuffPoint + 5) And 16) Then
                         pointVideoPID = nVideo(nBuffPoint + 1) And 224
-                        If pointVideoPID = 0 Or pointVideoPID = 32 Then
+                        If pointVideoPID = 0 Or pointVideoPID = 32 Or pointVideoPID = 64 Or pointVideoPID = 96 Then
                             If (nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2) = PCR_PID Then
                                 pcrValue = getValuePCR()
                                 newPCR = pcrValue - BiasPTS * 300
@@ -894,7 +908,7 @@ Public Class Form1
                                 Else
                                     setPCRtoArray(newPCR, c)
                                 End If
-                                Exit While
+                                If (nVideo(nBuffPoint + 1) And 64) = 0 Then Exit While ' a PES start goes on to its PTS
                             End If
                         End If
                     End If
@@ -970,8 +984,9 @@ Public Class Form1
                             curPTS = getValuePTS(adpBytes)
                             intervalPTS = curPTS - prevPTS
                             If intervalPTS < 0 Then
-                                prevPTS = prevPTS - 8589934591
-                                BiasPTS = BiasPTS - 8589934591
+                                prevPTS = prevPTS - 8589934592
+                                BiasPTS = BiasPTS - 8589934592
+                                intervalPTS = curPTS - prevPTS
                             End If
                             If 900000 < intervalPTS Then
                                 newPTS = lastPTS + 9009
@@ -1077,7 +1092,7 @@ Public Class Form1
     Private Sub setPCRtoArray(ByVal nValue As Long, ByVal c As Integer)
         Try
 
-            nVideo(nBuffPoint + 10) = (nValue Mod 300) \ 256
+            nVideo(nBuffPoint + 10) = (nVideo(nBuffPoint + 10) And 126) Or (nValue Mod 300) \ 256
             nVideo(nBuffPoint + 11) = (nValue Mod 300) Mod 256
 
             ' shrink value
@@ -1183,6 +1198,7 @@ Public Class Form1
             If DataGridView2.Columns(0).Width < w Then DataGridView2.Columns(0).Width = w
 
         End If
+        g.Dispose()
 
     End Sub
 

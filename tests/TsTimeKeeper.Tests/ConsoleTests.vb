@@ -15,6 +15,10 @@ Public Class ConsoleTests
         Assert.Contains("検索終了", output)
         Assert.Contains("処理完了", output)
         Assert.Equal(GoodFileOut(), File.ReadAllBytes(Path.Combine(dir, "rec.000.ts")))
+
+        File.WriteAllBytes(Path.Combine(dir, "vpcr.ts"), VideoPcrFile())
+        RunConsole(dir, "vpcr.ts")
+        Assert.Equal(VideoPcrFileOut(), File.ReadAllBytes(Path.Combine(dir, "vpcr.000.ts")))
     End Sub
 
     <Fact>
@@ -67,10 +71,14 @@ Public Class ConsoleTests
         Dim dir As String = NewFolder()
         File.WriteAllBytes(Path.Combine(dir, "two.ts"), Ts(Pat(programs:=2), Pmt(), Video(1000000000, 999990990), Audio(999995000)))
         File.WriteAllBytes(Path.Combine(dir, "late.ts"), Ts(Pat(), Pmt(), Audio(999995000), Video(1000000000, 999990990), Audio(999998000)))
+        File.WriteAllBytes(Path.Combine(dir, "twin.ts"), TwinVideoFile())
+        File.WriteAllBytes(Path.Combine(dir, "mute.ts"), Ts(Pat(), Pmt(), Video(1000000000, 999990990), Filler()))
 
         Assert.Contains("複数の映像が含まれています...処理できません", RunConsole(dir, "two.ts"))
         Assert.Contains("ファイルの先頭がGOPで区切られていません...終了します", RunConsole(dir, "late.ts"))
-        Assert.Equal({"late.ts", "two.ts"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.Contains("複数の映像が含まれています...処理できません", RunConsole(dir, "twin.ts"))
+        Assert.DoesNotContain("処理完了", RunConsole(dir, "mute.ts"))
+        Assert.Equal({"late.ts", "mute.ts", "twin.ts", "two.ts"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
     End Sub
 
     <Fact>

@@ -156,7 +156,10 @@ Public Class GuiTests
     <Fact>
     Public Sub StartRewritesEachFileAsTheConsoleDoesAndShowsFailuresInRed()
         Dim dir As String = NewFolder()
-        Drop(False, NewFile(dir, "good.ts"), NewFile(dir, "two.ts", Ts(Pat(programs:=2), Pmt(), Video(1000000000, 999990990), Audio(999995000))))
+        Drop(False, NewFile(dir, "good.ts"), NewFile(dir, "gone.ts"), NewFile(dir, "two.ts", Ts(Pat(programs:=2), Pmt(), Video(1000000000, 999990990), Audio(999995000))),
+             NewFile(dir, "twin.ts", TwinVideoFile()), NewFile(dir, "vpcr.ts", VideoPcrFile()), NewFile(dir, "blocked.ts"))
+        File.Delete(Path.Combine(dir, "gone.ts"))
+        Directory.CreateDirectory(Path.Combine(dir, "blocked.000.ts"))
         Click("Button5")
 
         Assert.Equal("処理完了", Grid(2)(1, 0).Value)
@@ -167,9 +170,18 @@ Public Class GuiTests
         RunConsole(console, "good.ts")
         Assert.Equal(File.ReadAllBytes(Path.Combine(console, "good.000.ts")), File.ReadAllBytes(Path.Combine(dir, "good.000.ts")))
 
-        Assert.Equal("複数の映像が含まれています...処理できません", Grid(2)(1, 1).Value)
-        Assert.Equal(Color.Red, Grid(2)(1, 1).Style.ForeColor)
+        Assert.Equal("複数の映像が含まれています...処理できません", Grid(2)(1, 2).Value)
+        Assert.Equal(Color.Red, Grid(2)(1, 2).Style.ForeColor)
         Assert.False(File.Exists(Path.Combine(dir, "two.000.ts")))
+
+        ' A file that can't be read, one with two video PIDs and an output that can't be written.
+        Assert.Contains("gone.ts", CStr(Grid(2)(1, 1).Value))
+        Assert.Matches("^\d\d:\d\d:\d\d$", CStr(Grid(2)(3, 1).Value))
+        Assert.False(File.Exists(Path.Combine(dir, "gone.000.ts")))
+        Assert.Equal("複数の映像が含まれています...処理できません", Grid(2)(1, 3).Value)
+        Assert.False(File.Exists(Path.Combine(dir, "twin.000.ts")))
+        Assert.Equal(VideoPcrFileOut(), File.ReadAllBytes(Path.Combine(dir, "vpcr.000.ts")))
+        Assert.Contains("blocked.000.ts", CStr(Grid(2)(1, 5).Value))
     End Sub
 
     <Fact>

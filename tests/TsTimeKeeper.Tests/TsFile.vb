@@ -38,25 +38,31 @@ Module TsFile
         Return Packet(0, True, sec.ToArray())
     End Function
 
-    Public Function Pmt() As Byte()
-        Return Packet(PmtPid, True, New Byte() {0, 2, &HB0, 23, 0, 1, &HC1, 0, 0, &HE0 Or (PcrPid >> 8), PcrPid And &HFF, &HF0, 0,
+    Public Function Pmt(Optional ByVal pcr As Integer = PcrPid) As Byte()
+        Return Packet(PmtPid, True, New Byte() {0, 2, &HB0, 23, 0, 1, &HC1, 0, 0, &HE0 Or (pcr >> 8), pcr And &HFF, &HF0, 0,
                                                 2, &HE0 Or (VideoPid >> 8), VideoPid And &HFF, &HF0, 0,
                                                 &HF, &HE0 Or (AudioPid >> 8), AudioPid And &HFF, &HF0, 0, 0, 0, 0, 0})
     End Function
 
-    ' A video PES start: with a DTS it starts a GOP.
-    Public Function Video(ByVal pts As Long, Optional ByVal dts As Long = -1) As Byte()
-        If dts < 0 Then Return Packet(VideoPid, True, New Byte() {0, 0, 1, &HE0, 0, 0, &H80, &H80, 5}.Concat(Stamp(2, pts)).ToArray())
-        Return Packet(VideoPid, True, New Byte() {0, 0, 1, &HE0, 0, 0, &H80, &HC0, 10}.Concat(Stamp(3, pts)).Concat(Stamp(1, dts)).ToArray())
+    ' A video PES start: with a DTS it starts a GOP. With a PCR base it carries that PCR too.
+    Public Function Video(ByVal pts As Long, Optional ByVal dts As Long = -1, Optional ByVal pcr As Long = -1, Optional ByVal pid As Integer = VideoPid) As Byte()
+        Dim pes As Byte() = If(dts < 0, New Byte() {0, 0, 1, &HE0, 0, 0, &H80, &H80, 5}.Concat(Stamp(2, pts)),
+                                        New Byte() {0, 0, 1, &HE0, 0, 0, &H80, &HC0, 10}.Concat(Stamp(3, pts)).Concat(Stamp(1, dts))).ToArray()
+        Return Packet(pid, True, pes, If(pcr < 0, Nothing, PcrField(pcr, 0)))
     End Function
 
     Public Function Audio(ByVal pts As Long) As Byte()
         Return Packet(AudioPid, True, New Byte() {0, 0, 1, &HC0, 0, 0, &H80, &H80, 5}.Concat(Stamp(2, pts)).ToArray())
     End Function
 
+    ' An adaptation field with a PCR, its reserved bits set.
+    Private Function PcrField(ByVal base As Long, ByVal ext As Integer) As Byte()
+        Return New Byte() {&H10, (base >> 25) And &HFF, (base >> 17) And &HFF, (base >> 9) And &HFF, (base >> 1) And &HFF, ((base And 1) << 7) Or &H7E Or (ext >> 8), ext And &HFF}
+    End Function
+
     ' An adaptation-field-only packet on the PCR PID.
     Public Function Pcr(ByVal base As Long, ByVal ext As Integer) As Byte()
-        Return Packet(PcrPid, False, New Byte() {}, New Byte() {&H10, (base >> 25) And &HFF, (base >> 17) And &HFF, (base >> 9) And &HFF, (base >> 1) And &HFF, ((base And 1) << 7) Or (ext >> 8), ext And &HFF})
+        Return Packet(PcrPid, False, New Byte() {}, PcrField(base, ext))
     End Function
 
     Public Function Filler() As Byte()
@@ -75,6 +81,20 @@ Module TsFile
     ' GoodFile with every clock moved back by 676,000,000 ticks.
     Public Function GoodFileOut() As Byte()
         Return Ts(Pat(), Pmt(), Video(324000000, 323990990), Audio(323995000), Pcr(323994003, 0), Video(324003003), Audio(324001003), Filler())
+    End Function
+
+    ' GoodFile's start with the PCR on the video PID, in a packet that also starts a PES.
+    Public Function VideoPcrFile() As Byte()
+        Return Ts(Pat(), Pmt(VideoPid), Video(1000000000, 999990990), Audio(999995000), Video(1000003003, pcr:=999994003))
+    End Function
+
+    Public Function VideoPcrFileOut() As Byte()
+        Return Ts(Pat(), Pmt(VideoPid), Video(324000000, 323990990), Audio(323995000), Video(324003003, pcr:=323994003))
+    End Function
+
+    ' The PMT and a GOP are found, but the video stream is on a second PID as well.
+    Public Function TwinVideoFile() As Byte()
+        Return Ts(Pat(), Pmt(), Video(1000000000, 999990990), Video(1000000000, 999990990, pid:=&H113), Audio(999995000))
     End Function
 
     Public Function NewFolder() As String
