@@ -343,7 +343,7 @@ lblMainExit:
 
                 ' The search ends only once the PAT, the PMT, a GOP start and both stream ids have
                 ' been seen. Then the PID lists must each hold exactly one entry.
-                If bPAT = True AndAlso bPMT = True AndAlso bGOP = True AndAlso Not VideoStreamID.Equals(-1) AndAlso Not AudioStreamID.Equals(-1) Then
+                If bPAT = True AndAlso bPMT = True AndAlso bGOP = True AndAlso VideoStreamID <> -1 AndAlso AudioStreamID <> -1 Then
                     If bGOP = True And bTopGOP = False Then
                         nExitStatus = 2
                         bGOP = False
@@ -416,9 +416,6 @@ lblSearchEnd:
     End Sub
 
     Private Sub TimeKeepMain()
-        ' Same value as the module constant, which this one shadows.
-        Const startVideoPTS As Integer = 324000000  '45000 * 7200
-
         Dim FilePTSDiff As Long
         Dim nVPTS As Long
         Dim nAPTS As Long
@@ -681,9 +678,9 @@ lblSearchEnd:
     ''' bits.
     ''' </summary>
     Private Function getValuePTS(ByVal adpBytes As Integer) As Long
-        getValuePTS = (CLng(nVideo(nBuffPoint + adpBytes + 13) And &HEUL) \ 2) * &H40000000 + _
+        getValuePTS = (CLng(nVideo(nBuffPoint + adpBytes + 13) And &HE) \ 2) * &H40000000 + _
                       CLng(nVideo(nBuffPoint + adpBytes + 14)) * &H400000 + _
-                      (CLng(nVideo(nBuffPoint + adpBytes + 15) And &HFEUL) \ 2) * &H8000 + _
+                      (CLng(nVideo(nBuffPoint + adpBytes + 15) And &HFE) \ 2) * &H8000 + _
                       CLng(nVideo(nBuffPoint + adpBytes + 16)) * &H80 + _
                       CLng(nVideo(nBuffPoint + adpBytes + 17)) \ 2
     End Function
@@ -692,9 +689,9 @@ lblSearchEnd:
     ''' Same layout as getValuePTS, read five bytes further on, where the DTS follows the PTS.
     ''' </summary>
     Private Function getValueDTS(ByVal adpBytes As Integer) As Long
-        getValueDTS = (CLng(nVideo(nBuffPoint + adpBytes + 18) And &HEUL) \ 2) * &H40000000 + _
+        getValueDTS = (CLng(nVideo(nBuffPoint + adpBytes + 18) And &HE) \ 2) * &H40000000 + _
                       CLng(nVideo(nBuffPoint + adpBytes + 19)) * &H400000 + _
-                      (CLng(nVideo(nBuffPoint + adpBytes + 20) And &HFEUL) \ 2) * &H8000 + _
+                      (CLng(nVideo(nBuffPoint + adpBytes + 20) And &HFE) \ 2) * &H8000 + _
                       CLng(nVideo(nBuffPoint + adpBytes + 21)) * &H80 + _
                       CLng(nVideo(nBuffPoint + adpBytes + 22)) \ 2
     End Function
@@ -738,9 +735,9 @@ lblSearchEnd:
             nVideo(nBuffPoint + adpBytes + 14) = nValue \ &H400000
             nValue = nValue Mod &H400000
             nVideo(nBuffPoint + adpBytes + 15) = (nVideo(nBuffPoint + adpBytes + 15) And &H1S) + ((nValue \ &H8000) * 2)
-            nValue = CLng(nValue Mod &H8000)
+            nValue = nValue Mod &H8000
             nVideo(nBuffPoint + adpBytes + 16) = nValue \ &H80S
-            nVideo(nBuffPoint + adpBytes + 17) = (nVideo(nBuffPoint + adpBytes + 17) And &H1) + CInt(nValue Mod &H80S) * 2
+            nVideo(nBuffPoint + adpBytes + 17) = (nVideo(nBuffPoint + adpBytes + 17) And &H1) + (nValue Mod &H80S) * 2
         Catch ex As System.Exception
             Console.WriteLine(ex.Message)
             Throw
@@ -763,7 +760,7 @@ lblSearchEnd:
             nVideo(nBuffPoint + adpBytes + 20) = (nVideo(nBuffPoint + adpBytes + 20) And &H1S) + ((nValue \ &H8000) * 2)
             nValue = nValue Mod &H8000
             nVideo(nBuffPoint + adpBytes + 21) = nValue \ &H80S
-            nVideo(nBuffPoint + adpBytes + 22) = (nVideo(nBuffPoint + adpBytes + 22) And &H1) + CInt(nValue Mod &H80S) * 2
+            nVideo(nBuffPoint + adpBytes + 22) = (nVideo(nBuffPoint + adpBytes + 22) And &H1) + (nValue Mod &H80S) * 2
         Catch ex As System.Exception
             Console.WriteLine(ex.Message)
             Throw
