@@ -10,8 +10,8 @@ Public Class Form1
     Delegate Sub TimeKeepThreadDelegate(ByVal c As Integer)
     Private TimeKeepThreadInstance As TimeKeepThreadDelegate = AddressOf TimeKeepThread
 
-    Delegate Sub WriteButton2TextDelegate(ByVal Value As String)
-    Private WriteButton2TextInstance As WriteButton2TextDelegate = AddressOf WriteButton2Text
+    Delegate Sub WriteButton5TextDelegate(ByVal Value As String)
+    Private WriteButton5TextInstance As WriteButton5TextDelegate = AddressOf WriteButton5Text
 
     Delegate Sub WriteDataGridView2Delegate(ByVal i As Integer, ByVal Value As String)
     Private WriteDataGridView2Instance As WriteDataGridView2Delegate = AddressOf WriteDataGridView2
@@ -618,7 +618,7 @@ Public Class Form1
             readSize = rfs.Read(nVideo, 0, nVideo.Length)
             While bForcedEnding = False
                 '***** Write Button5 *****
-                Me.Invoke(WriteButton2TextInstance, New Object() {(((nFilePoint * 100) \ (rfs.Length)).ToString & "%")})
+                Me.Invoke(WriteButton5TextInstance, New Object() {(((nFilePoint * 100) \ (rfs.Length)).ToString & "%")})
                 '***** Draw DataGridView *****
                 Application.DoEvents()
                 While 1 = 1
@@ -816,25 +816,25 @@ Public Class Form1
             If bForcedEnding = True Then
                 Me.Invoke(ForeColorDataGridView2Instance, New Object() {c, Color.Red})
                 Me.Invoke(WriteDataGridView2Instance, New Object() {c, ((nFilePoint * 100) \ (rfs.Length)).ToString & "%...強制終了"})
-                Me.Invoke(WriteButton2TextInstance, New Object() {"終了"})
+                Me.Invoke(WriteButton5TextInstance, New Object() {"終了"})
                 Exit Sub
             End If
 
             Select Case wrInt
                 Case 0 ' OK
-                    Me.Invoke(WriteButton2TextInstance, New Object() {"100%"})
+                    Me.Invoke(WriteButton5TextInstance, New Object() {"100%"})
                 Case 1 ' Can't Find Require Info
                     Me.Invoke(ForeColorDataGridView2Instance, New Object() {c, Color.Red})
                     Me.Invoke(WriteDataGridView2Instance, New Object() {c, "ファイルが破損している可能性があります...終了します"})
-                    Me.Invoke(WriteButton2TextInstance, New Object() {"終了"})
+                    Me.Invoke(WriteButton5TextInstance, New Object() {"終了"})
                 Case 2 ' Not starting at GOP
                     Me.Invoke(ForeColorDataGridView2Instance, New Object() {c, Color.Red})
                     Me.Invoke(WriteDataGridView2Instance, New Object() {c, "ファイルの先頭がGOPで区切られていません...終了します"})
-                    Me.Invoke(WriteButton2TextInstance, New Object() {"終了"})
+                    Me.Invoke(WriteButton5TextInstance, New Object() {"終了"})
                 Case 3
                     Me.Invoke(ForeColorDataGridView2Instance, New Object() {c, Color.Red})
                     Me.Invoke(WriteDataGridView2Instance, New Object() {c, "複数の映像が含まれています...処理できません"})
-                    Me.Invoke(WriteButton2TextInstance, New Object() {"終了"})
+                    Me.Invoke(WriteButton5TextInstance, New Object() {"終了"})
             End Select
             Exit Sub
 
@@ -873,7 +873,7 @@ Public Class Form1
 
             While bForcedEnding = False
                 ' Write Button5
-                Me.Invoke(WriteButton2TextInstance, New Object() {(((nFilePoint * 100) \ (rfs.Length)).ToString & "%")})
+                Me.Invoke(WriteButton5TextInstance, New Object() {(((nFilePoint * 100) \ (rfs.Length)).ToString & "%")})
 
                 ' Draw DataGridView
                 Application.DoEvents()
@@ -1032,11 +1032,11 @@ Public Class Form1
             End While
             If bForcedEnding = True Then
                 Me.Invoke(WriteDataGridView2Instance, New Object() {c, ((nFilePoint * 100) \ (rfs.Length)).ToString & "%...強制終了"})
-                Me.Invoke(WriteButton2TextInstance, New Object() {"終了"})
+                Me.Invoke(WriteButton5TextInstance, New Object() {"終了"})
                 Exit Sub
             End If
 
-            Me.Invoke(WriteButton2TextInstance, New Object() {"100%"})
+            Me.Invoke(WriteButton5TextInstance, New Object() {"100%"})
 
         Catch ex As Exception
             Me.Invoke(WriteDataGridView2Instance, New Object() {c, ex.Message})
@@ -1202,7 +1202,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub WriteButton2Text(ByVal Value As String)
+    Private Sub WriteButton5Text(ByVal Value As String)
         Button5.Text = Value
     End Sub
 
