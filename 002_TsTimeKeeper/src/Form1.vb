@@ -582,21 +582,21 @@ Public Class Form1
 
     Private Sub GetInfoFromFileThread(ByVal c As Integer)
         Dim adpBytes As Integer
-        Dim bParError As Boolean
-        Dim i, wrInt, streamID, transport_packet_ck As Integer
+        Dim bTopGOP As Boolean
+        Dim i, nExitStatus, streamID, transport_packet_ck As Integer
         Dim PMT_PIDs, Video_PIDs, Audio_PIDs As List(Of Integer)
-        Dim startPTS As Long
+        Dim nBuffPoint As Long ' shadows the field, which the get/set helpers read
 
         Try
             rfs = New FileStream(srcFileName, FileMode.Open, FileAccess.Read)
 
-            startPTS = 0
+            nBuffPoint = 0
             PMT_PIDs = New List(Of Integer)
             Video_PIDs = New List(Of Integer)
             Audio_PIDs = New List(Of Integer)
 
-            bParError = True
-            wrInt = 0
+            bTopGOP = True
+            nExitStatus = 0
 
             bPAT = False
             bPMT = False
@@ -612,7 +612,7 @@ Public Class Form1
             Video_PIDs.Clear()
             Audio_PIDs.Clear()
 
-            startPTS = -188
+            nBuffPoint = -188
             nFilePoint = -188
 
             readSize = rfs.Read(nVideo, 0, nVideo.Length)
@@ -622,32 +622,32 @@ Public Class Form1
                 '***** Draw DataGridView *****
                 Application.DoEvents()
                 While 1 = 1
-                    startPTS = startPTS + 188
+                    nBuffPoint = nBuffPoint + 188
                     nFilePoint = nFilePoint + 188
-                    If (readSize - 1) < startPTS Then
+                    If (readSize - 1) < nBuffPoint Then
                         readSize = rfs.Read(nVideo, 0, nVideo.Length)
                         If readSize = 0 Then Exit While
-                        startPTS = 0
+                        nBuffPoint = 0
                     End If
 
                     ' Get PMT PIDs from PAT
                     If bPAT = False AndAlso _
-                        (nVideo(startPTS + 1) And 31) * 256 + nVideo(startPTS + 2) = &H0 AndAlso _
-                        nVideo(startPTS + 5) * 16 + (nVideo(startPTS + 6) And 240) \ 16 = 11 Then
-                        For i = 0 To (nVideo(startPTS + 6) And 15) * 256 + nVideo(startPTS + 7) - 10 Step 4
+                        (nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2) = &H0 AndAlso _
+                        nVideo(nBuffPoint + 5) * 16 + (nVideo(nBuffPoint + 6) And 240) \ 16 = 11 Then
+                        For i = 0 To (nVideo(nBuffPoint + 6) And 15) * 256 + nVideo(nBuffPoint + 7) - 10 Step 4
                             If PATChek = True Then
                                 ' PATチェック ON
-                                If (nVideo(startPTS + i + 13) * 256 + nVideo(startPTS + i + 14)).Equals(0) = False AndAlso _
-                                    (nVideo(startPTS + i + 15) And 224) = 224 Then
-                                    If PMT_PIDs.IndexOf((nVideo(startPTS + i + 15) * 256 + nVideo(startPTS + i + 16)) And &H1FFF) = -1 Then
-                                        PMT_PIDs.Add((nVideo(startPTS + i + 15) * 256 + nVideo(startPTS + i + 16)) And &H1FFF)
+                                If (nVideo(nBuffPoint + i + 13) * 256 + nVideo(nBuffPoint + i + 14)).Equals(0) = False AndAlso _
+                                    (nVideo(nBuffPoint + i + 15) And 224) = 224 Then
+                                    If PMT_PIDs.IndexOf((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF) = -1 Then
+                                        PMT_PIDs.Add((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF)
                                     End If
                                 End If
                             Else
                                 ' PATチェック OFF
-                                If (nVideo(startPTS + i + 13) * 256 + nVideo(startPTS + i + 14)).Equals(0) = False AndAlso _
-                                    PMT_PIDs.IndexOf((nVideo(startPTS + i + 15) * 256 + nVideo(startPTS + i + 16)) And &H1FFF) = -1 Then
-                                    PMT_PIDs.Add((nVideo(startPTS + i + 15) * 256 + nVideo(startPTS + i + 16)) And &H1FFF)
+                                If (nVideo(nBuffPoint + i + 13) * 256 + nVideo(nBuffPoint + i + 14)).Equals(0) = False AndAlso _
+                                    PMT_PIDs.IndexOf((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF) = -1 Then
+                                    PMT_PIDs.Add((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF)
                                 End If
                             End If
                         Next
@@ -657,74 +657,74 @@ Public Class Form1
                     If bPAT = True Then
                         Select Case PMT_PIDs.Count
                             Case 0
-                                wrInt = 1                       ' send error msg e.g. Some files may be corrupted
+                                nExitStatus = 1                       ' send error msg e.g. Some files may be corrupted
                                 bPMT = False
                                 Exit While
                             Case 1
                                 PMT_PID = PMT_PIDs(0)
                             Case Else
-                                wrInt = 3 ' Un Process
+                                nExitStatus = 3 ' Un Process
                                 bPMT = False
                                 Exit While
                         End Select
                     End If
 
                     ' Get PCR & Video & Audio PID
-                    If bPMT = False AndAlso PMT_PID = (nVideo(startPTS + 1) And 31) * 256 + nVideo(startPTS + 2) AndAlso _
-                        nVideo(startPTS + 5) * 16 + (nVideo(startPTS + 6) And &HF0) \ 16 = 43 Then
-                        PCR_PID = (nVideo(startPTS + 13) And 31) * 256 + nVideo(startPTS + 14)
+                    If bPMT = False AndAlso PMT_PID = (nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2) AndAlso _
+                        nVideo(nBuffPoint + 5) * 16 + (nVideo(nBuffPoint + 6) And &HF0) \ 16 = 43 Then
+                        PCR_PID = (nVideo(nBuffPoint + 13) And 31) * 256 + nVideo(nBuffPoint + 14)
                         bPCRPID = True
                         Dim program_info_length, msgSize As Integer
 
-                        program_info_length = (nVideo(startPTS + 6) And &HF) * 256 + nVideo(startPTS + 7)
-                        msgSize = (nVideo(startPTS + 15) And &HF) * 256 + nVideo(startPTS + 16) + &H11
+                        program_info_length = (nVideo(nBuffPoint + 6) And &HF) * 256 + nVideo(nBuffPoint + 7)
+                        msgSize = (nVideo(nBuffPoint + 15) And &HF) * 256 + nVideo(nBuffPoint + 16) + &H11
                         While msgSize < program_info_length
-                            Select Case nVideo(startPTS + msgSize)
+                            Select Case nVideo(nBuffPoint + msgSize)
                                 Case &H2
-                                    If Video_PIDs.IndexOf((nVideo(startPTS + 1 + msgSize) And &H1F) * 256 + nVideo(startPTS + 2 + msgSize)) = -1 Then
-                                        Video_PIDs.Add((nVideo(startPTS + 1 + msgSize) And &H1F) * 256 + nVideo(startPTS + 2 + msgSize))
+                                    If Video_PIDs.IndexOf((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize)) = -1 Then
+                                        Video_PIDs.Add((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize))
                                     End If
                                 Case &HF
-                                    If Audio_PIDs.IndexOf((nVideo(startPTS + 1 + msgSize) And &H1F) * 256 + nVideo(startPTS + 2 + msgSize)) = -1 Then
-                                        Audio_PIDs.Add((nVideo(startPTS + 1 + msgSize) And &H1F) * 256 + nVideo(startPTS + 2 + msgSize))
+                                    If Audio_PIDs.IndexOf((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize)) = -1 Then
+                                        Audio_PIDs.Add((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize))
                                     End If
                             End Select
-                            msgSize = msgSize + (nVideo(startPTS + 3 + msgSize) And &HF) * 256 + nVideo(startPTS + 4 + msgSize) + 5
+                            msgSize = msgSize + (nVideo(nBuffPoint + 3 + msgSize) And &HF) * 256 + nVideo(nBuffPoint + 4 + msgSize) + 5
                         End While
                         bPMT = True
                         Exit While
                     End If
 
                     ' Get Beginning Video PES
-                    If nVideo(startPTS) = &H47 AndAlso _
-                        0 < (nVideo(startPTS + 3) And &H10) Then
+                    If nVideo(nBuffPoint) = &H47 AndAlso _
+                        0 < (nVideo(nBuffPoint + 3) And &H10) Then
 
                         adpBytes = 0
-                        If nVideo(startPTS + 3) And &H20 Then
-                            adpBytes = nVideo(startPTS + 4) + 1
+                        If nVideo(nBuffPoint + 3) And &H20 Then
+                            adpBytes = nVideo(nBuffPoint + 4) + 1
                         End If
 
-                        If nVideo(startPTS + adpBytes + 4) = 0 AndAlso _
-                            nVideo(startPTS + adpBytes + 5) = 0 AndAlso _
-                            nVideo(startPTS + adpBytes + 6) = 1 AndAlso _
-                            (nVideo(startPTS + adpBytes + 10) And &HC0) = &H80 AndAlso _
-                            0 < (nVideo(startPTS + adpBytes + 11) And &HC0) Then
+                        If nVideo(nBuffPoint + adpBytes + 4) = 0 AndAlso _
+                            nVideo(nBuffPoint + adpBytes + 5) = 0 AndAlso _
+                            nVideo(nBuffPoint + adpBytes + 6) = 1 AndAlso _
+                            (nVideo(nBuffPoint + adpBytes + 10) And &HC0) = &H80 AndAlso _
+                            0 < (nVideo(nBuffPoint + adpBytes + 11) And &HC0) Then
                             ' PTS_DTS_flags & video_stream_number
 
-                            transport_packet_ck = nVideo(startPTS + adpBytes + 13) And &HF0
+                            transport_packet_ck = nVideo(nBuffPoint + adpBytes + 13) And &HF0
                             If transport_packet_ck = &H20 Or transport_packet_ck = &H30 Then
-                                transport_packet_ck = nVideo(startPTS + adpBytes + 7)
+                                transport_packet_ck = nVideo(nBuffPoint + adpBytes + 7)
                                 streamID = transport_packet_ck And &HF
                                 If (transport_packet_ck And &HF0) = &HE0 Then
                                     If VideoStreamID = -1 Then VideoStreamID = streamID
                                     If VideoStreamID = streamID Then
-                                        If Video_PIDs.IndexOf((nVideo(startPTS + 1) And 31) * 256 + nVideo(startPTS + 2)) = -1 Then
-                                            Video_PIDs.Add((nVideo(startPTS + 1) And 31) * 256 + nVideo(startPTS + 2))
+                                        If Video_PIDs.IndexOf((nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2)) = -1 Then
+                                            Video_PIDs.Add((nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2))
                                         End If
                                         bVideoPID = True
-                                        If 0 < (nVideo(startPTS + adpBytes + 11) And &H40) Then bGOP = True
+                                        If 0 < (nVideo(nBuffPoint + adpBytes + 11) And &H40) Then bGOP = True
                                         If bGOP = True Then Exit While
-                                        bParError = False
+                                        bTopGOP = False
                                         Exit While
                                     End If
                                 End If
@@ -733,31 +733,31 @@ Public Class Form1
                     End If
 
                     ' Get Beginning Audio PES
-                    If nVideo(startPTS) = &H47 AndAlso _
-                        0 < (nVideo(startPTS + 3) And &H10) Then
+                    If nVideo(nBuffPoint) = &H47 AndAlso _
+                        0 < (nVideo(nBuffPoint + 3) And &H10) Then
 
                         adpBytes = 0
-                        If nVideo(startPTS + 3) And &H20 Then
-                            adpBytes = nVideo(startPTS + 4) + 1
+                        If nVideo(nBuffPoint + 3) And &H20 Then
+                            adpBytes = nVideo(nBuffPoint + 4) + 1
                         End If
 
-                        If nVideo(startPTS + adpBytes + 4) = 0 AndAlso _
-                            nVideo(startPTS + adpBytes + 5) = 0 AndAlso _
-                            nVideo(startPTS + adpBytes + 6) = 1 AndAlso _
-                            (nVideo(startPTS + adpBytes + 10) And &HC0) = &H80 Then
+                        If nVideo(nBuffPoint + adpBytes + 4) = 0 AndAlso _
+                            nVideo(nBuffPoint + adpBytes + 5) = 0 AndAlso _
+                            nVideo(nBuffPoint + adpBytes + 6) = 1 AndAlso _
+                            (nVideo(nBuffPoint + adpBytes + 10) And &HC0) = &H80 Then
                             ' PTS_DTS_flags & audio_steam_number
 
-                            transport_packet_ck = nVideo(startPTS + adpBytes + 7)
+                            transport_packet_ck = nVideo(nBuffPoint + adpBytes + 7)
                             streamID = transport_packet_ck And &H1F
                             If (transport_packet_ck And &HE0) = &HC0 Then
                                 If AudioStreamID = -1 Then AudioStreamID = streamID
                                 If AudioStreamID = streamID Then
-                                    If Audio_PIDs.IndexOf((nVideo(startPTS + 1) And 31) * 256 + nVideo(startPTS + 2)) = -1 Then
-                                        Audio_PIDs.Add((nVideo(startPTS + 1) And 31) * 256 + nVideo(startPTS + 2))
+                                    If Audio_PIDs.IndexOf((nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2)) = -1 Then
+                                        Audio_PIDs.Add((nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2))
                                     End If
                                     bAudioPID = True
                                     If bGOP = True Then Exit While
-                                    bParError = False
+                                    bTopGOP = False
                                     Exit While
                                 End If
                             End If
@@ -765,40 +765,40 @@ Public Class Form1
                     End If
                 End While
 
-                If (0 < wrInt) Then Exit While
+                If (0 < nExitStatus) Then Exit While
 
                 If bPAT = True AndAlso _
                     bPMT = True AndAlso _
                     bGOP = True AndAlso _
                     Not VideoStreamID.Equals(-1) AndAlso _
                     Not AudioStreamID.Equals(-1) Then
-                    If bGOP And Not bParError Then
-                        wrInt = 2 ' Not starting at GOP
+                    If bGOP And Not bTopGOP Then
+                        nExitStatus = 2 ' Not starting at GOP
                         bGOP = False
                         Exit While
                     End If
                     Select Case Video_PIDs.Count
                         Case 0
-                            wrInt = 1                       ' send error msg e.g. Some files may be corrupted
+                            nExitStatus = 1                       ' send error msg e.g. Some files may be corrupted
                             bVideoPID = False
                             Exit While
                         Case 1
                             Video_PID = Video_PIDs(0)
                         Case Else
-                            wrInt = 3                       ' lIst Up To Many Pid having Video
+                            nExitStatus = 3                       ' lIst Up To Many Pid having Video
                             bVideoPID = False
                             Exit While
                     End Select
                     Select Case Audio_PIDs.Count
                         Case 0
-                            wrInt = 1                       ' send error msg e.g. Some files may be corrupted
+                            nExitStatus = 1                       ' send error msg e.g. Some files may be corrupted
                             bAudioPID = False
                             Exit While
                         Case 1
                             Audio_PID = Audio_PIDs(0)
                             Exit While
                         Case Else
-                            wrInt = 3                       ' lIst Up To Many Pid having Audio
+                            nExitStatus = 3                       ' lIst Up To Many Pid having Audio
                             bAudioPID = False
                             Exit While
                     End Select
@@ -807,7 +807,7 @@ Public Class Form1
                 If readSize = 0 Then Exit While
 
                 If 6160384 < nFilePoint Then
-                    wrInt = 3
+                    nExitStatus = 3
                     Exit While
                 End If
 
@@ -820,7 +820,7 @@ Public Class Form1
                 Exit Sub
             End If
 
-            Select Case wrInt
+            Select Case nExitStatus
                 Case 0 ' OK
                     Me.Invoke(WriteButton5TextInstance, New Object() {"100%"})
                 Case 1 ' Can't Find Require Info
