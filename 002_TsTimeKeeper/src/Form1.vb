@@ -854,7 +854,7 @@ Public Class Form1
 
     Private Sub TimeKeepThread(ByVal c As Integer)
         Dim adpBytes As Integer
-        Dim pointVideoPID, streamID As Integer
+        Dim transport_packet_ck, streamID As Integer
         Dim intervalPTS, BiasPTS, lastBiasPTS As Long
         Dim bDTSFrame, bVideoFrame As Boolean
         Dim prevPTS, curPTS, newPTS, newDTS, dtsValue As Long
@@ -898,8 +898,8 @@ Public Class Form1
 
                     ' PCR
                     If 0 < (nVideo(nBuffPoint + 3) And 32) AndAlso 0 < (nVideo(nBuffPoint + 5) And 16) Then
-                        pointVideoPID = nVideo(nBuffPoint + 1) And 224
-                        If pointVideoPID = 0 Or pointVideoPID = 32 Or pointVideoPID = 64 Or pointVideoPID = 96 Then
+                        transport_packet_ck = nVideo(nBuffPoint + 1) And 224
+                        If transport_packet_ck = 0 Or transport_packet_ck = 32 Or transport_packet_ck = 64 Or transport_packet_ck = 96 Then
                             If (nVideo(nBuffPoint + 1) And 31) * 256 + nVideo(nBuffPoint + 2) = PCR_PID Then
                                 pcrValue = getValuePCR()
                                 newPCR = pcrValue - BiasPTS * 300
@@ -925,11 +925,11 @@ Public Class Form1
                             0 < (nVideo(nBuffPoint + adpBytes + 11) And &HC0) Then
                             ' PTS_DTS_flags & video_stream_id
 
-                            pointVideoPID = nVideo(nBuffPoint + adpBytes + 13) And &HF0
-                            If pointVideoPID = &H20 Or pointVideoPID = &H30 Then
-                                pointVideoPID = nVideo(nBuffPoint + adpBytes + 7)
-                                streamID = pointVideoPID And &HF
-                                If (pointVideoPID And &HF0) = &HE0 AndAlso VideoStreamID = streamID Then
+                            transport_packet_ck = nVideo(nBuffPoint + adpBytes + 13) And &HF0
+                            If transport_packet_ck = &H20 Or transport_packet_ck = &H30 Then
+                                transport_packet_ck = nVideo(nBuffPoint + adpBytes + 7)
+                                streamID = transport_packet_ck And &HF
+                                If (transport_packet_ck And &HF0) = &HE0 AndAlso VideoStreamID = streamID Then
                                     bVideoFrame = True
                                     If 0 < (nVideo(nBuffPoint + adpBytes + 11) And &H40) Then
                                         bDTSFrame = True
@@ -952,9 +952,9 @@ Public Class Form1
                             (nVideo(nBuffPoint + adpBytes + 10) And &HC0) = &H80 Then
                             ' PTS_DTS_flags & audio_steam_id
 
-                            pointVideoPID = nVideo(nBuffPoint + adpBytes + 7)
-                            streamID = pointVideoPID And &H1F
-                            If (pointVideoPID And &HE0) = &HC0 AndAlso AudioStreamID = streamID Then
+                            transport_packet_ck = nVideo(nBuffPoint + adpBytes + 7)
+                            streamID = transport_packet_ck And &H1F
+                            If (transport_packet_ck And &HE0) = &HC0 AndAlso AudioStreamID = streamID Then
                                 ptsValue = getValuePTS(adpBytes)
                                 adjPTS = ptsValue - BiasPTS
                                 If 8589934591 < adjPTS Then
