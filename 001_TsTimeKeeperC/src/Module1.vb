@@ -240,21 +240,21 @@ lblMainLoop:
                     ' type 0x02 goes to the video list and 0x0F to the audio list.
                     PCR_PID = (nVideo(nBuffPoint + 13) And 31) * &H100S + nVideo(nBuffPoint + 14)
                     bPCRPID = True
-                    Dim tmpPoint2 As Integer = (nVideo(nBuffPoint + 6) And 15) * &H100S + nVideo(nBuffPoint + 7)
-                    Dim tmpPoint As Integer = ((nVideo(nBuffPoint + 15) And 15) * &H100S + nVideo(nBuffPoint + 16)) + 17
+                    Dim sectionLength As Integer = (nVideo(nBuffPoint + 6) And 15) * &H100S + nVideo(nBuffPoint + 7)
+                    Dim esPoint As Integer = ((nVideo(nBuffPoint + 15) And 15) * &H100S + nVideo(nBuffPoint + 16)) + 17
 
-                    While tmpPoint < tmpPoint2
-                        Select Case nVideo(nBuffPoint + tmpPoint)
+                    While esPoint < sectionLength
+                        Select Case nVideo(nBuffPoint + esPoint)
                             Case &H2S
-                                If VIDEOList.IndexOf((nVideo(nBuffPoint + 1 + tmpPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + tmpPoint)) = -1 Then
-                                    VIDEOList.Add((nVideo(nBuffPoint + 1 + tmpPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + tmpPoint))
+                                If VIDEOList.IndexOf((nVideo(nBuffPoint + 1 + esPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + esPoint)) = -1 Then
+                                    VIDEOList.Add((nVideo(nBuffPoint + 1 + esPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + esPoint))
                                 End If
                             Case &HFS
-                                If AUDIOList.IndexOf((nVideo(nBuffPoint + 1 + tmpPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + tmpPoint)) = -1 Then
-                                    AUDIOList.Add((nVideo(nBuffPoint + 1 + tmpPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + tmpPoint))
+                                If AUDIOList.IndexOf((nVideo(nBuffPoint + 1 + esPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + esPoint)) = -1 Then
+                                    AUDIOList.Add((nVideo(nBuffPoint + 1 + esPoint) And 31) * &H100S + nVideo(nBuffPoint + 2 + esPoint))
                                 End If
                         End Select
-                        tmpPoint = tmpPoint + ((nVideo(nBuffPoint + 3 + tmpPoint) And 15) * &H100S + nVideo(nBuffPoint + 4 + tmpPoint) + 5)
+                        esPoint = esPoint + ((nVideo(nBuffPoint + 3 + esPoint) And 15) * &H100S + nVideo(nBuffPoint + 4 + esPoint) + 5)
                     End While
                     bPMT = True
                     ' The PMT packet itself is never checked as video or audio.

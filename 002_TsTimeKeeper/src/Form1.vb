@@ -674,22 +674,22 @@ Public Class Form1
                         nVideo(nBuffPoint + 5) * 16 + (nVideo(nBuffPoint + 6) And &HF0) \ 16 = 43 Then
                         PCR_PID = (nVideo(nBuffPoint + 13) And 31) * 256 + nVideo(nBuffPoint + 14)
                         bPCRPID = True
-                        Dim program_info_length, msgSize As Integer
+                        Dim sectionLength, esPoint As Integer
 
-                        program_info_length = (nVideo(nBuffPoint + 6) And &HF) * 256 + nVideo(nBuffPoint + 7)
-                        msgSize = (nVideo(nBuffPoint + 15) And &HF) * 256 + nVideo(nBuffPoint + 16) + &H11
-                        While msgSize < program_info_length
-                            Select Case nVideo(nBuffPoint + msgSize)
+                        sectionLength = (nVideo(nBuffPoint + 6) And &HF) * 256 + nVideo(nBuffPoint + 7)
+                        esPoint = (nVideo(nBuffPoint + 15) And &HF) * 256 + nVideo(nBuffPoint + 16) + &H11
+                        While esPoint < sectionLength
+                            Select Case nVideo(nBuffPoint + esPoint)
                                 Case &H2
-                                    If Video_PIDs.IndexOf((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize)) = -1 Then
-                                        Video_PIDs.Add((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize))
+                                    If Video_PIDs.IndexOf((nVideo(nBuffPoint + 1 + esPoint) And &H1F) * 256 + nVideo(nBuffPoint + 2 + esPoint)) = -1 Then
+                                        Video_PIDs.Add((nVideo(nBuffPoint + 1 + esPoint) And &H1F) * 256 + nVideo(nBuffPoint + 2 + esPoint))
                                     End If
                                 Case &HF
-                                    If Audio_PIDs.IndexOf((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize)) = -1 Then
-                                        Audio_PIDs.Add((nVideo(nBuffPoint + 1 + msgSize) And &H1F) * 256 + nVideo(nBuffPoint + 2 + msgSize))
+                                    If Audio_PIDs.IndexOf((nVideo(nBuffPoint + 1 + esPoint) And &H1F) * 256 + nVideo(nBuffPoint + 2 + esPoint)) = -1 Then
+                                        Audio_PIDs.Add((nVideo(nBuffPoint + 1 + esPoint) And &H1F) * 256 + nVideo(nBuffPoint + 2 + esPoint))
                                     End If
                             End Select
-                            msgSize = msgSize + (nVideo(nBuffPoint + 3 + msgSize) And &HF) * 256 + nVideo(nBuffPoint + 4 + msgSize) + 5
+                            esPoint = esPoint + (nVideo(nBuffPoint + 3 + esPoint) And &HF) * 256 + nVideo(nBuffPoint + 4 + esPoint) + 5
                         End While
                         bPMT = True
                         Exit While
