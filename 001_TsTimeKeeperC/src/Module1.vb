@@ -425,7 +425,7 @@ lblSearchEnd:
         Dim bVideoUpDate As Boolean
         Dim bChangeGOP As Boolean
         Dim nBasePTS As Long
-        Dim bGOPUP As Long
+        Dim GOPCount As Long
         Dim adpBytes As Integer
         Dim nVDTS As Long
         Dim lastVPTS As Long
@@ -521,11 +521,11 @@ lblSearchEnd:
                                                 'newSTREAM video の PTSを発見
                                                 bVideoUpDate = True
 
-                                                ' bGOPUP counts the GOP starts seen, and 1 selects
+                                                ' GOPCount counts the GOP starts seen, and 1 selects
                                                 ' the first-GOP path.
                                                 If (nVideo(nBuffPoint + adpBytes + 11) And &H40S) > 0 Then
                                                     bChangeGOP = True
-                                                    bGOPUP = bGOPUP + 1
+                                                    GOPCount = GOPCount + 1
                                                 End If
                                                 Exit Do
                                             End If
@@ -567,7 +567,7 @@ lblSearchEnd:
                 ' This relies on nBuffPoint and adpBytes still pointing at the video packet that
                 ' ended the inner loop. Nothing may move them between the Exit Do and here.
                 If bChangeGOP Then
-                    Select Case bGOPUP
+                    Select Case GOPCount
                         Case 1
                             nVPTS = getValuePTS(adpBytes)
                             ' First GOP: the offset maps its PTS to startVideoPTS. For example, a

@@ -860,7 +860,7 @@ Public Class Form1
         Dim prevPTS, curPTS, newPTS, newDTS, dtsValue As Long
         Dim pcrValue, newPCR, ptsValue, adjPTS As Long
         Dim lastPTS As Long
-        Dim frameCount As Long = 0
+        Dim GOPCount As Long = 0
 
         Try
             rfs = New FileStream(srcFileName, FileMode.Open, FileAccess.Read)
@@ -933,7 +933,7 @@ Public Class Form1
                                     bVideoFrame = True
                                     If 0 < (nVideo(nBuffPoint + adpBytes + 11) And &H40) Then
                                         bDTSFrame = True
-                                        frameCount += 1
+                                        GOPCount += 1
                                     End If
                                     Exit While
                                 End If
@@ -970,7 +970,7 @@ Public Class Form1
                 End While
 
                 If bDTSFrame Then
-                    Select Case frameCount
+                    Select Case GOPCount
                         Case 1
                             curPTS = getValuePTS(adpBytes)
                             BiasPTS = curPTS - startVideoPTS
