@@ -127,7 +127,7 @@ Public Class Form1
             diff_w = Me.Width - DataGridView1.Width - 103
             DataGridView1.Width = DataGridView1.Width + diff_w
             DataGridView2.Width = DataGridView2.Width + diff_w
-            If DataGriedViewColum0Width < (DataGridView1.Width - 132) Then
+            If DataGriedViewColum0Width < (DataGridView1.Width - DataGriedViewColum1Width - DataGriedViewScrollBWidth) Then
                 DataGridView1.Columns(0).Width = DataGridView1.Width - DataGriedViewColum1Width - DataGriedViewScrollBWidth
             End If
             If DataGriedViewColum0Width < (DataGridView2.Width - (DataGridView2.Columns(1).Width + DataGriedViewColum2Width + DataGriedViewColum3Width + DataGriedViewScrollBWidth)) Then
@@ -507,7 +507,7 @@ Public Class Form1
                 If bForcedEnding = True Then Exit For
 
                 ' 次の処理に進んだ場合の処理
-                If (bPMT And bGOP And bVideoPID And bAudioPID) Or Not (Not bPCRPID OrElse Not bVideoPID OrElse Not bAudioPID OrElse Not bGOP) Then
+                If (bPMT And bGOP And bVideoPID And bAudioPID) Or (bPCRPID And bVideoPID And bAudioPID And bGOP) Then
                     msg2 = "PCR,PTS,DTS 変更中"
 
                     DataGridView2(1, i).Style.ForeColor = Color.Black
@@ -621,7 +621,7 @@ Public Class Form1
                 Me.Invoke(WriteButton5TextInstance, New Object() {(((nFilePoint * 100) \ (rfs.Length)).ToString & "%")})
                 '***** Draw DataGridView *****
                 Application.DoEvents()
-                While 1 = 1
+                While True
                     nBuffPoint = nBuffPoint + 188
                     nFilePoint = nFilePoint + 188
                     If (readSize - 1) < nBuffPoint Then
@@ -637,7 +637,7 @@ Public Class Form1
                         For i = 0 To (nVideo(nBuffPoint + 6) And 15) * 256 + nVideo(nBuffPoint + 7) - 10 Step 4
                             If PATChek = True Then
                                 ' PATチェック ON
-                                If (nVideo(nBuffPoint + i + 13) * 256 + nVideo(nBuffPoint + i + 14)).Equals(0) = False AndAlso _
+                                If nVideo(nBuffPoint + i + 13) * 256 + nVideo(nBuffPoint + i + 14) <> 0 AndAlso _
                                     (nVideo(nBuffPoint + i + 15) And 224) = 224 Then
                                     If PMT_PIDs.IndexOf((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF) = -1 Then
                                         PMT_PIDs.Add((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF)
@@ -645,7 +645,7 @@ Public Class Form1
                                 End If
                             Else
                                 ' PATチェック OFF
-                                If (nVideo(nBuffPoint + i + 13) * 256 + nVideo(nBuffPoint + i + 14)).Equals(0) = False AndAlso _
+                                If nVideo(nBuffPoint + i + 13) * 256 + nVideo(nBuffPoint + i + 14) <> 0 AndAlso _
                                     PMT_PIDs.IndexOf((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF) = -1 Then
                                     PMT_PIDs.Add((nVideo(nBuffPoint + i + 15) * 256 + nVideo(nBuffPoint + i + 16)) And &H1FFF)
                                 End If
@@ -770,8 +770,8 @@ Public Class Form1
                 If bPAT = True AndAlso _
                     bPMT = True AndAlso _
                     bGOP = True AndAlso _
-                    Not VideoStreamID.Equals(-1) AndAlso _
-                    Not AudioStreamID.Equals(-1) Then
+                    VideoStreamID <> -1 AndAlso _
+                    AudioStreamID <> -1 Then
                     If bGOP And Not bTopGOP Then
                         nExitStatus = 2 ' Not starting at GOP
                         bGOP = False
@@ -878,7 +878,7 @@ Public Class Form1
                 ' Draw DataGridView
                 Application.DoEvents()
 
-                While 1 = 1
+                While True
                     nBuffPoint = nBuffPoint + 188
                     nFilePoint = nFilePoint + 188
                     If (readSize - 1) < nBuffPoint Then
@@ -1067,26 +1067,19 @@ Public Class Form1
     End Function
 
     Private Function getValuePTS(ByVal adpBytes As Integer) As Long
-        Dim bnV As Long
-
-        bnV = (CLng(nVideo(nBuffPoint + adpBytes + 13) And 14UL) \ 2) * 1073741824 + _
+        Return (CLng(nVideo(nBuffPoint + adpBytes + 13) And 14) \ 2) * 1073741824 + _
                 CLng(nVideo(nBuffPoint + adpBytes + 14)) * 4194304 + _
-                (CLng(nVideo(nBuffPoint + adpBytes + 15) And 254UL) \ 2) * 32768 + _
+                (CLng(nVideo(nBuffPoint + adpBytes + 15) And 254) \ 2) * 32768 + _
                 CLng(nVideo(nBuffPoint + adpBytes + 16)) * 128 + _
                 CLng(nVideo(nBuffPoint + adpBytes + 17)) \ 2
-
-        Return bnV
     End Function
 
     Private Function getValueDTS(ByVal adpBytes As Integer) As Long
-        Dim bnV As Long
-
-        bnV = (CLng(nVideo(nBuffPoint + adpBytes + 18) And 14UL) \ 2) * 1073741824 + _
+        Return (CLng(nVideo(nBuffPoint + adpBytes + 18) And 14) \ 2) * 1073741824 + _
                 CLng(nVideo(nBuffPoint + adpBytes + 19)) * 4194304 + _
-                (CLng(nVideo(nBuffPoint + adpBytes + 20) And 254UL) \ 2) * 32768 + _
+                (CLng(nVideo(nBuffPoint + adpBytes + 20) And 254) \ 2) * 32768 + _
                 CLng(nVideo(nBuffPoint + adpBytes + 21)) * 128 + _
                 CLng(nVideo(nBuffPoint + adpBytes + 22)) \ 2
-        Return bnV
     End Function
 
     Private Sub setPCRtoArray(ByVal nValue As Long, ByVal c As Integer)
