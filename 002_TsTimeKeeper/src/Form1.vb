@@ -27,6 +27,7 @@ Public Class Form1
     Private Const DataGriedViewColum2Width = 76 ' StartTime
     Private Const DataGriedViewColum3Width = 76 ' EndTime
     Private Const DataGriedViewScrollBWidth = 20 ' Scroll Bar
+    Private Const DataGriedViewRowCount = 20 ' Rows at least, filled up with blank ones
 
     Private srcFileName As String
     Private dstFileName As String
@@ -108,9 +109,9 @@ Public Class Form1
             Next
         End If
 
-        If DataGridView1.RowCount < DataGriedViewScrollBWidth Then
-            DataGridView1.RowCount = DataGriedViewScrollBWidth
-            DataGridView2.RowCount = DataGriedViewScrollBWidth
+        If DataGridView1.RowCount < DataGriedViewRowCount Then
+            DataGridView1.RowCount = DataGriedViewRowCount
+            DataGridView2.RowCount = DataGriedViewRowCount
         End If
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
@@ -214,9 +215,9 @@ Public Class Form1
             Next
         End If
 
-        If DataGridView1.RowCount < DataGriedViewScrollBWidth Then
-            DataGridView1.RowCount = DataGriedViewScrollBWidth
-            DataGridView2.RowCount = DataGriedViewScrollBWidth
+        If DataGridView1.RowCount < DataGriedViewRowCount Then
+            DataGridView1.RowCount = DataGriedViewRowCount
+            DataGridView2.RowCount = DataGriedViewRowCount
         End If
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
@@ -250,9 +251,9 @@ Public Class Form1
             End If
         Next
 
-        If DataGridView1.RowCount < DataGriedViewScrollBWidth Then
-            DataGridView1.RowCount = DataGriedViewScrollBWidth
-            DataGridView2.RowCount = DataGriedViewScrollBWidth
+        If DataGridView1.RowCount < DataGriedViewRowCount Then
+            DataGridView1.RowCount = DataGriedViewRowCount
+            DataGridView2.RowCount = DataGriedViewRowCount
         End If
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
@@ -282,7 +283,7 @@ Public Class Form1
         DataGridView1.Sort(New CustomComparer(CType(_sorder, SortOrder)))
 
         '***** Set Grid Count *****
-        If DataGridView1.RowCount < DataGriedViewScrollBWidth Then DataGridView1.RowCount = DataGriedViewScrollBWidth
+        If DataGridView1.RowCount < DataGriedViewRowCount Then DataGridView1.RowCount = DataGriedViewRowCount
 
         DataGridView2.Rows.Clear()
         DataGridView2.RowCount = DataGridView1.RowCount
@@ -315,9 +316,9 @@ Public Class Form1
             End If
         Next
 
-        If DataGridView1.RowCount < DataGriedViewScrollBWidth Then
-            DataGridView1.RowCount = DataGriedViewScrollBWidth
-            DataGridView2.RowCount = DataGriedViewScrollBWidth
+        If DataGridView1.RowCount < DataGriedViewRowCount Then
+            DataGridView1.RowCount = DataGriedViewRowCount
+            DataGridView2.RowCount = DataGriedViewRowCount
         End If
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
@@ -345,9 +346,9 @@ Public Class Form1
             End If
         Next
 
-        If DataGridView1.RowCount < DataGriedViewScrollBWidth Then
-            DataGridView1.RowCount = DataGriedViewScrollBWidth
-            DataGridView2.RowCount = DataGriedViewScrollBWidth
+        If DataGridView1.RowCount < DataGriedViewRowCount Then
+            DataGridView1.RowCount = DataGriedViewRowCount
+            DataGridView2.RowCount = DataGriedViewRowCount
         End If
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
@@ -375,8 +376,8 @@ Public Class Form1
         End If
 
         '***** Set Grid Count *****
-        DataGridView1.RowCount = DataGriedViewScrollBWidth
-        DataGridView2.RowCount = DataGriedViewScrollBWidth
+        DataGridView1.RowCount = DataGriedViewRowCount
+        DataGridView2.RowCount = DataGriedViewRowCount
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
         DataGridView1.ClearSelection()
@@ -438,9 +439,9 @@ Public Class Form1
         End If
 
         '***** Set Grid Count *****
-        If dgv1.RowCount < DataGriedViewScrollBWidth Then
-            dgv1.RowCount = DataGriedViewScrollBWidth
-            dgv2.RowCount = DataGriedViewScrollBWidth
+        If dgv1.RowCount < DataGriedViewRowCount Then
+            dgv1.RowCount = DataGriedViewRowCount
+            dgv2.RowCount = DataGriedViewRowCount
         End If
 
         '***** Clear selection in dataGridView1, dataGridView2 *****
