@@ -424,7 +424,7 @@ lblSearchEnd:
         Dim VideoDiff As Long
         Dim bVideoUpDate As Boolean
         Dim bChangeGOP As Boolean
-        Dim nBasePTS As Long
+        Dim nPCR As Long
         Dim GOPCount As Long
         Dim adpBytes As Integer
         Dim nVDTS As Long
@@ -481,16 +481,16 @@ lblSearchEnd:
                         Select Case nVideo(nBuffPoint + 1) And &HE0S
                             Case &H0S, &H20S, &H40S, &H60S
                                 If (((nVideo(nBuffPoint + 1) And &H1FS) * &H100S + nVideo(nBuffPoint + 2)) = PCR_PID) Then
-                                    nBasePTS = getValuePCR()
+                                    nPCR = getValuePCR()
                                     ' FilePTSDiff counts 90 kHz ticks, so it is multiplied by 300
                                     ' to match the 27 MHz PCR. It is 0 until the first GOP, so
                                     ' PCRs before it are written unchanged.
-                                    nAPTS = nBasePTS - FilePTSDiff * 300
+                                    nAPTS = nPCR - FilePTSDiff * 300
                                     ' 2,576,980,377,811 is 8,589,934,591 * 300 + 511. Above this
                                     ' the value is redone with baseFilePTS, which is FilePTSDiff
                                     ' without the wrap correction.
                                     If nAPTS > 2576980377811 Then
-                                        setPCRtoArray(nBasePTS - baseFilePTS * 300)
+                                        setPCRtoArray(nPCR - baseFilePTS * 300)
                                     Else
                                         setPCRtoArray(nAPTS)
                                     End If
